@@ -8,5 +8,9 @@ Namespace My
         
         Public Sub New()
         End Sub
+
+        Protected Overrides Sub OnCreateMainForm()
+            Me.MainForm = Global.AudioAnalyzer12.Form1
+        End Sub
     End Class
 End Namespace
