@@ -1,7 +1,7 @@
 ' Module1's state is shared, so all tests are in this one class, which xunit runs in sequence.
 Public Class AnalyzerTests
 
-    ' Writes a 16-bit mono PCM WAV at 44100 Hz and hands it to the wave input stand-in.
+    ' Writes a 16-bit mono PCM WAV (44100 Hz unless another rate is given) for the wave input stand-in.
     Private Shared Sub UseWav(samples As Short(), Optional rate As Integer = 44100)
         Dim name As String = Path.Combine(Path.GetTempPath(), "AudioAnalyzer12.Tests.wav")
         Using w As New BinaryWriter(File.Create(name), Text.Encoding.ASCII)
