@@ -95,6 +95,7 @@ Module Module1
                 ErrorMessage = Space(100) ' Set up buffer for message
                 waveInGetErrorText(errorVal, ErrorMessage, Len(ErrorMessage))
                 MsgBox(ErrorMessage)
+                Marshal.FreeHGlobal(BufferMemory)
                 Exit Sub
             End If
 
@@ -105,6 +106,7 @@ Module Module1
                 ErrorMessage = Space(100) ' Set up buffer for message
                 waveInGetErrorText(errorVal, ErrorMessage, Len(ErrorMessage))
                 MsgBox(ErrorMessage)
+                StopInput()
                 Exit Sub
             End If
 
@@ -114,17 +116,19 @@ Module Module1
             ' Add a buffer to the queue.  This program will hang here
             ' until the buffer is full and being returned be the Wave
             ' In Device Interface
-            errorVal = waveInAddBuffer(hWaveIn, inHdr, Marshal.SizeOf(inHdr))
+            ' A failed start skips the add, so its error is the one shown below.
+            If errorVal = 0 Then errorVal = waveInAddBuffer(hWaveIn, inHdr, Marshal.SizeOf(inHdr))
             If errorVal <> 0 Then
                 Dim ErrorMessage As String
                 ErrorMessage = Space(100) ' Set up buffer for message
                 waveInGetErrorText(errorVal, ErrorMessage, Len(ErrorMessage))
                 MsgBox(ErrorMessage)
+                StopInput()
                 Exit Sub
             End If
 
-            ' This is set only after open, prepare and add all succeed, so a failed start leaves
-            ' it False.
+            ' This is set only after open, prepare, start and add all succeed, so a failed start
+            ' leaves it False.
             fRecording = True
             intStatus = 0
 
