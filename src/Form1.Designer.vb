@@ -34,7 +34,7 @@ Partial Class Form1
         '
         'PictureBox1
         '
-        Me.PictureBox1.Anchor = CType(15, System.Windows.Forms.AnchorStyles)
+        Me.PictureBox1.Anchor = System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Right
         Me.PictureBox1.BackColor = System.Drawing.Color.Black
         Me.PictureBox1.Location = New System.Drawing.Point(12, 41)
         Me.PictureBox1.Name = "PictureBox1"
