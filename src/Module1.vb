@@ -214,9 +214,8 @@ Module Module1
             SI = -Math.Sin(Math.PI / LE1)
 
             For J = 1 To LE1
-                I = J - 1
 
-                For IP = I To NM1 Step LE
+                For IP = J - 1 To NM1 Step LE
 
                     Dim ip2 As Integer = IP + LE1
                     TR = REX(ip2) * UR - IMX(ip2) * UI
